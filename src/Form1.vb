@@ -95,7 +95,7 @@ Private Shared Function SetProcessWorkingSetSize( _
                 Next
             Catch eeee As Exception
             End Try
-            Dim foldername As String = My.Application.Info.DirectoryPath
+            foldername = My.Application.Info.DirectoryPath
             If foldername.ToUpper.IndexOf("AUTOFILEBACKUP") <> -1 Or foldername.ToUpper.IndexOf("자동파일백업") <> -1 Then
                 ''이전버전에서 이쪽 폴더에 어플리케이션을 설치한 경우 이를 해결
                 Try
@@ -108,7 +108,6 @@ Private Shared Function SetProcessWorkingSetSize( _
                 End Try
                 Dim p2 As Process = Process.GetCurrentProcess
                 Dim procname As Object = foldername & "\AFB-Portable\AFBPortable.exe"
-                procname = """" & procname & """"
                 System.Diagnostics.Process.Start(procname)
                 Try
                     p2.Kill()
@@ -121,9 +120,9 @@ Private Shared Function SetProcessWorkingSetSize( _
                 Dim binarypath As Object = "\AUTOFILEBACKUP\AFB-Portable\AFBPortable.exe"
                 Dim binarypath2 As Object = "\자동파일백업\AFB-Portable\AFBPortable.exe"
                 If System.IO.File.Exists(My.Application.Info.DirectoryPath + binarypath) Then
-                    System.Diagnostics.Process.Start(binarypath)
+                    System.Diagnostics.Process.Start(My.Application.Info.DirectoryPath + binarypath)
                 ElseIf System.IO.File.Exists(My.Application.Info.DirectoryPath + binarypath2) Then
-                    System.Diagnostics.Process.Start(binarypath2)
+                    System.Diagnostics.Process.Start(My.Application.Info.DirectoryPath + binarypath2)
                 End If
             End If
 
@@ -131,6 +130,7 @@ Private Shared Function SetProcessWorkingSetSize( _
                 SetProcessWorkingSetSize(System.Diagnostics.Process.GetCurrentProcess().Handle, -1, -1)
             Catch eee As Exception
             End Try
+            Starter()
         Catch ee As Exception
         End Try
         Try
@@ -152,7 +152,7 @@ Private Shared Function SetProcessWorkingSetSize( _
             Do While tf
                 Application.DoEvents()
                 If System.Diagnostics.Process.GetProcessesByName("AFBPortable").Length = 0 Then
-                    If System.IO.File.Exists("c:\SelviRexSoft\AFBPortable\exitnormal") Then
+                    If System.IO.File.Exists("c:\itsoulsoft\afbportable\exitnormal") Then
                         Dim driveletter As String = System.IO.File.ReadAllText("c:\itsoulsoft\afbportable\exitnormal").Trim
                         d = New System.IO.DriveInfo(driveletter)
                         If d.IsReady Then
@@ -246,7 +246,7 @@ nextr:
                 For Each device As System.Management.ManagementObject In deviceMan.GetInstances
                     If device("DeviceID").ToString = driveMO("DeviceID").ToString Then
                         Dim PNPDeviceId As Object = device("PnPDeviceID").ToString
-                        If Not PNPDeviceId.StartsWith("USBSTOR") Then
+                        If PNPDeviceId.StartsWith("USBSTOR") Then
                             foundit = True
                             Return foundit
                         End If
