@@ -53,7 +53,6 @@ Module Run
     Function Sleeper(name As String) As Process
         Dim copy As String = Path.Combine(NewFolder(), name)
         File.Copy("/bin/sleep", copy)
-        Process.Start("chmod", "+x " & copy).WaitForExit()
         Return Process.Start(copy, "60")
     End Function
 
