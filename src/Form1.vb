@@ -9,9 +9,9 @@ Public Class Form1
        CharSet:=CharSet.Ansi, _
        ExactSpelling:=True)> _
 Private Shared Function SetProcessWorkingSetSize( _
-    ByVal hProcess As Integer, _
-    ByVal dwMinimumWorkingSetSize As Integer, _
-    ByVal dwMaximumWorkingSetSize As Integer _
+    ByVal hProcess As IntPtr, _
+    ByVal dwMinimumWorkingSetSize As IntPtr, _
+    ByVal dwMaximumWorkingSetSize As IntPtr _
 ) As Integer
     End Function 'SetProcessWorkingSetSize
     Private tf As Boolean = True
@@ -265,7 +265,7 @@ nextr:
                 Try
                     For Each dpart As Object In d.getrelated("Win32_DiskPartition")
                         For Each ldrv As Object In dpart.getrelated("Win32_LogicalDisk")
-                            If d("caption").toupper.indexof("USB ") <> -1 Then
+                            If ldrv("DeviceID") = drvname.TrimEnd(CChar("\")) And d("caption").toupper.indexof("USB ") <> -1 Then
                                 Return True
                             End If
                         Next
@@ -321,6 +321,7 @@ nextr:
         Try
             System.IO.File.Delete(foldername & "\AFBPortableStarter.exe")
         Catch ee As Exception
+            MsgBox(ee.Message)
         End Try
         Me.Dispose()
     End Sub
