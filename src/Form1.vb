@@ -14,7 +14,7 @@ Private Shared Function SetProcessWorkingSetSize( _
     ByVal dwMaximumWorkingSetSize As IntPtr _
 ) As Integer
     End Function 'SetProcessWorkingSetSize
-    Private tf As Boolean = True
+    Private keepWatching As Boolean = True
 
     Public Sub New()
         MyBase.New()
@@ -58,7 +58,7 @@ Private Shared Function SetProcessWorkingSetSize( _
             systemShutdown = False
             Me.NotifyIcon1.Visible = False
             e.Cancel = True
-            tf = False
+            keepWatching = False
             Try
                 Dim ps As Process() = Process.GetProcessesByName("AFBPortable_start")
                 For Each p As Process In ps
@@ -106,11 +106,11 @@ Private Shared Function SetProcessWorkingSetSize( _
                     System.IO.File.Copy("AFBPortable_start_winXP.exe", "../AFBPortable_start_winXP.exe", True)
                 Catch ee As Exception
                 End Try
-                Dim p2 As Process = Process.GetCurrentProcess
+                Dim currentProcess As Process = Process.GetCurrentProcess
                 Dim procname As Object = foldername & "\AFB-Portable\AFBPortable.exe"
                 System.Diagnostics.Process.Start(procname)
                 Try
-                    p2.Kill()
+                    currentProcess.Kill()
                 Catch eee As Exception
                 End Try
                 Me.Dispose()
@@ -146,10 +146,10 @@ Private Shared Function SetProcessWorkingSetSize( _
 
     Private Sub Starter()
         Dim counterTimer As Integer = 0
-        tf = True
+        keepWatching = True
         Dim d As System.IO.DriveInfo
         Try
-            Do While tf
+            Do While keepWatching
                 Application.DoEvents()
                 If System.Diagnostics.Process.GetProcessesByName("AFBPortable").Length = 0 Then
                     If System.IO.File.Exists("c:\itsoulsoft\afbportable\exitnormal") Then

@@ -3,9 +3,9 @@ Imports System.Reflection
 
 ' Jobs 5 and 6, in-process: Form1 shown, so that Load runs the watch loop, and a timer inside that loop acting as the user or the system.
 Public Class FormTests
-    Private Shared ReadOnly tf As FieldInfo = GetType(Form1).GetField("tf", BindingFlags.NonPublic Or BindingFlags.Instance)
+    Private Shared ReadOnly keepWatching As FieldInfo = GetType(Form1).GetField("keepWatching", BindingFlags.NonPublic Or BindingFlags.Instance)
 
-    ' Does act once the loop runs; returns whether the loop ended within 20 s, after which it is ended through tf.
+    ' Does act once the loop runs; returns whether the loop ended within 20 s, after which it is ended through keepWatching.
     Private Shared Function ShowAndDo(form As Form1, act As Action) As Boolean
         form.ShowInTaskbar = False
         form.FormBorderStyle = FormBorderStyle.None
@@ -14,7 +14,7 @@ Public Class FormTests
         AddHandler timer.Tick, Sub()
                                    ticks += 1
                                    If ticks = 1 Then act()
-                                   If ticks = 40 Then tf.SetValue(form, False)
+                                   If ticks = 40 Then keepWatching.SetValue(form, False)
                                End Sub
         timer.Start()
         form.Show()
@@ -30,7 +30,7 @@ Public Class FormTests
         Try
             ShowAndDo(form, Sub()
                                 CType(form.Controls("Button1"), Button).PerformClick()
-                                tf.SetValue(form, False)
+                                keepWatching.SetValue(form, False)
                             End Sub)
             Assert.False(File.Exists(program))
         Finally
