@@ -107,8 +107,7 @@ Private Shared Function SetProcessWorkingSetSize( _
                 Catch ee As Exception
                 End Try
                 Dim currentProcess As Process = Process.GetCurrentProcess
-                Dim procname As Object = foldername & "\AFB-Portable\AFBPortable.exe"
-                System.Diagnostics.Process.Start(procname)
+                System.Diagnostics.Process.Start(foldername & "\AFB-Portable\AFBPortable.exe")
                 Try
                     currentProcess.Kill()
                 Catch eee As Exception
@@ -117,8 +116,8 @@ Private Shared Function SetProcessWorkingSetSize( _
                 Return
 
             Else
-                Dim binarypath As Object = "\AUTOFILEBACKUP\AFB-Portable\AFBPortable.exe"
-                Dim binarypath2 As Object = "\자동파일백업\AFB-Portable\AFBPortable.exe"
+                Dim binarypath As String = "\AUTOFILEBACKUP\AFB-Portable\AFBPortable.exe"
+                Dim binarypath2 As String = "\자동파일백업\AFB-Portable\AFBPortable.exe"
                 If System.IO.File.Exists(My.Application.Info.DirectoryPath + binarypath) Then
                     System.Diagnostics.Process.Start(My.Application.Info.DirectoryPath + binarypath)
                 ElseIf System.IO.File.Exists(My.Application.Info.DirectoryPath + binarypath2) Then
@@ -173,7 +172,7 @@ Private Shared Function SetProcessWorkingSetSize( _
                     Else
                         Try
                             If System.IO.File.Exists("C:\ITSOULSOFT\AFBPORTABLE\portabledir.lst") Then
-                                Dim portablepath As Object = System.IO.File.ReadAllText("C:\ITSOULSOFT\AFBPORTABLE\portabledir.lst")
+                                Dim portablepath As String = System.IO.File.ReadAllText("C:\ITSOULSOFT\AFBPORTABLE\portabledir.lst")
                                 If System.IO.File.Exists(portablepath) Then
                                     System.Diagnostics.Process.Start(portablepath)
                                     GoTo nextr
@@ -236,19 +235,16 @@ nextr:
 
     Public Function judgeUsbDrive(ByVal driveletter As String) As Boolean
         'USB인지 아닌지 확인하기
-        Dim foundit As Boolean
-        Dim str As String = ""
 
-        Dim logicalDiskMO As New System.Management.ManagementObject("Win32_LogicalDisk.DeviceID='" & driveletter.TrimEnd(CChar("\")) & "'")
+        Dim logicalDiskMO As New System.Management.ManagementObject("Win32_LogicalDisk.DeviceID='" & driveletter.TrimEnd("\"c) & "'")
         For Each partMO As System.Management.ManagementObject In logicalDiskMO.GetRelated("Win32_DiskPartition")
             For Each driveMO As System.Management.ManagementObject In partMO.GetRelated("Win32_DiskDrive")
                 Dim deviceMan As New System.Management.ManagementClass("Win32_DiskDrive")
                 For Each device As System.Management.ManagementObject In deviceMan.GetInstances
                     If device("DeviceID").ToString = driveMO("DeviceID").ToString Then
-                        Dim PNPDeviceId As Object = device("PnPDeviceID").ToString
+                        Dim PNPDeviceId As String = device("PnPDeviceID").ToString
                         If PNPDeviceId.StartsWith("USBSTOR") Then
-                            foundit = True
-                            Return foundit
+                            Return True
                         End If
                     End If
                 Next
@@ -265,7 +261,7 @@ nextr:
                 Try
                     For Each dpart As Object In d.getrelated("Win32_DiskPartition")
                         For Each ldrv As Object In dpart.getrelated("Win32_LogicalDisk")
-                            If ldrv("DeviceID") = drvname.TrimEnd(CChar("\")) And d("caption").toupper.indexof("USB ") <> -1 Then
+                            If ldrv("DeviceID") = drvname.TrimEnd("\"c) And d("caption").toupper.indexof("USB ") <> -1 Then
                                 Return True
                             End If
                         Next
@@ -298,13 +294,13 @@ nextr:
         Dim returnValue As String = ""
         Dim stTmpKeyString() As String
 
-        Dim logicalDiskMO As New System.Management.ManagementObject("Win32_LogicalDisk.DeviceID='" & DriveLetter.TrimEnd(CChar("\")) & "'")
+        Dim logicalDiskMO As New System.Management.ManagementObject("Win32_LogicalDisk.DeviceID='" & DriveLetter.TrimEnd("\"c) & "'")
         For Each partMO As System.Management.ManagementObject In logicalDiskMO.GetRelated("Win32_DiskPartition")
             For Each driveMO As System.Management.ManagementObject In partMO.GetRelated("Win32_DiskDrive")
                 Dim deviceMan As New System.Management.ManagementClass("Win32_DiskDrive")
                 For Each device As System.Management.ManagementObject In deviceMan.GetInstances
                     If device("DeviceID").ToString = driveMO("DeviceID").ToString Then
-                        Dim PNPDeviceId As Object = device("PnPDeviceID").ToString
+                        Dim PNPDeviceId As String = device("PnPDeviceID").ToString
                         If Not PNPDeviceId.StartsWith("USBSTOR") Then
                             Throw New ApplicationException(DriveLetter & " doesn't appear to be USB Device")
                         End If
